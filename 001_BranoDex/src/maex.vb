@@ -190,7 +190,7 @@ Public Class maex
         Return identity
     End Function
 
-    Public Function Code2Code(ByVal veld As String, ByVal code) As Object
+    Public Function Code2Code(ByVal veld As String, ByVal code As Object) As Object
         Dim Sql As String = Nothing
         Dim dtrdr As OdbcDataReader
         Dim codeFF As Object = Nothing
@@ -238,7 +238,7 @@ Public Class maex
         Return CType(value, t)
 
     End Function
-    Private Function BfcConvert(Of t)(ByVal value, ByVal standard As t, ByVal opmaak As String) As t
+    Private Function BfcConvert(Of t)(ByVal value As Object, ByVal standard As t, ByVal opmaak As String) As t
 
         If IsDBNull(value) Then
             If standard.ToString = "Nothing" Then

@@ -1952,7 +1952,7 @@ Public Class Maex
                 sql = "Select model_id, external_id from modellen where mijkode = 'WELRATIX' and external_id is not null "
                 dataCommand.CommandText = sql
                 reader = dataCommand.ExecuteReader
-                If reader.HasRows = False Then
+                If reader.HasRows Then
                     While reader.Read
                         modelId = reader.GetValue(0)
                         lcdvCode = reader.GetValue(1)
