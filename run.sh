@@ -7,15 +7,14 @@
 set -euo pipefail
 ROOT=$(cd "$(dirname "$0")" && pwd)
 MAEX=${ROOT:0:2}/maex          # the programs look for Maex at BaseDirectory.Substring(0, 2) & "\maex"
-DATA=${SERVICES_DATA:-$ROOT/stubs/data}
+DATA=$ROOT/stubs/data
 PORT=18080 COUNTER=18081
 export MONO_IOMAP=all DISPLAY=:99
-MONO_RUN=(env LANG=nl_NL.UTF-8 LD_PRELOAD=$ROOT/stubs/kernel32/libkernel32.so mono)
-export http_proxy=http://127.0.0.1:$COUNTER no_proxy=127.0.0.1,localhost
+MONO_RUN=(env LANG=nl_NL.UTF-8 LD_PRELOAD=$ROOT/stubs/kernel32/libkernel32.so http_proxy=http://127.0.0.1:$COUNTER no_proxy=127.0.0.1,localhost mono)
 export DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
 
 install() {
-  command -v mono >/dev/null && command -v Xvfb >/dev/null && [ -e /usr/lib/x86_64-linux-gnu/odbc/psqlodbcw.so ] && return
+  command -v mono >/dev/null && command -v Xvfb >/dev/null && command -v pg_ctlcluster >/dev/null && [ -e /usr/lib/x86_64-linux-gnu/odbc/psqlodbcw.so ] && return
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-runtime mono-devel libmono-system-windows-forms4.0-cil \
     libmono-system-data4.0-cil libmono-system-configuration4.0-cil libmono-system-net-http4.0-cil \
@@ -26,10 +25,10 @@ install() {
 build() {
   gcc -shared -fPIC -o "$ROOT/stubs/kernel32/libkernel32.so" "$ROOT/stubs/kernel32/kernel32.c"
   for project in 001_BranoDex/src/BranoDex.vbproj 002_BeldaVan/src/BeldaVan.vbproj stubs/Services/Services.vbproj; do
-    dotnet build -nologo -v q "$ROOT/$project"
+    dotnet build -nologo -v q -clp:ErrorsOnly "$ROOT/$project"
   done
-  dotnet build -nologo -v q "$ROOT/stubs/MaexTool/MaexTool.vbproj" -o "$MAEX/tools/Notification" -p:AssemblyName=MaexNotifications
-  dotnet build -nologo -v q "$ROOT/stubs/MaexTool/MaexTool.vbproj" -o "$MAEX/tools/MaexMessages" -p:AssemblyName=MaexMessages
+  dotnet build -nologo -v q -clp:ErrorsOnly "$ROOT/stubs/MaexTool/MaexTool.vbproj" -o "$MAEX/tools/Notification" -p:AssemblyName=MaexNotifications
+  dotnet build -nologo -v q -clp:ErrorsOnly "$ROOT/stubs/MaexTool/MaexTool.vbproj" -o "$MAEX/tools/MaexMessages" -p:AssemblyName=MaexMessages
   printf '[algemeen]\npostgresql=1\ndsn=maex\n' > "$MAEX/maex.ini"
 }
 
@@ -49,17 +48,19 @@ database() {
 
 services() {
   pgrep -x Xvfb >/dev/null || (Xvfb :99 -screen 0 1024x768x16 >/dev/null 2>&1 &)
-  if ! (exec 3<>/dev/tcp/127.0.0.1/$PORT) 2>/dev/null; then
-    nohup mono "$ROOT/stubs/Services/bin/Debug/net48/Services.exe" $PORT $COUNTER "$DATA" maex-koppeling \
-      elements-wachtwoord welratix-sleutel welratix-update-sleutel > "$ROOT/stubs/services.log" 2>&1 &
-    for _ in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/$PORT) 2>/dev/null && break; sleep 0.2; done
-  fi
+  pkill -f stubs/Services/bin/ && sleep 0.5 || true
+  mkdir -p "$DATA/elements/dossiers" "$DATA/elements/files" "$DATA/welratix"
+  nohup "${MONO_RUN[@]}" "$ROOT/stubs/Services/bin/Debug/net48/Services.exe" $PORT $COUNTER "$DATA" maex-koppeling \
+    elements-wachtwoord welratix-sleutel welratix-update-sleutel > "$ROOT/stubs/services.log" 2>&1 &
+  for _ in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/$PORT) 2>/dev/null && return; sleep 0.2; done
+  cat "$ROOT/stubs/services.log"; exit 1
 }
 
 case "${1:-}" in
   test)
+    rm -rf "$ROOT/tests/run"; export SERVICES_DATA=$ROOT/tests/run/data DATA=$ROOT/tests/run/data
     install; build; database fresh; services
-    dotnet build -nologo -v q "$ROOT/tests/Tests.vbproj"
+    dotnet build -nologo -v q -clp:ErrorsOnly "$ROOT/tests/Tests.vbproj"
     runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
     "${MONO_RUN[@]}" "$runner" "$ROOT/tests/bin/Debug/net48/Tests.dll" -parallel none -noshadow ;;
   start) install; build; database; services ;;
