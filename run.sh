@@ -12,6 +12,7 @@ PORT=18080 COUNTER=18081
 export MONO_IOMAP=all DISPLAY=:99
 MONO_RUN=(env LANG=nl_NL.UTF-8 LD_PRELOAD=$ROOT/stubs/kernel32/libkernel32.so http_proxy=http://127.0.0.1:$COUNTER no_proxy=127.0.0.1,localhost mono)
 export DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
+build_project() { dotnet build -nologo -v q -clp:ErrorsOnly "$ROOT/$1" "${@:2}"; }
 
 install() {
   command -v mono >/dev/null && command -v Xvfb >/dev/null && command -v pg_ctlcluster >/dev/null && [ -e /usr/lib/x86_64-linux-gnu/odbc/psqlodbcw.so ] && return
@@ -25,10 +26,10 @@ install() {
 build() {
   gcc -shared -fPIC -o "$ROOT/stubs/kernel32/libkernel32.so" "$ROOT/stubs/kernel32/kernel32.c"
   for project in 001_BranoDex/src/BranoDex.vbproj 002_BeldaVan/src/BeldaVan.vbproj stubs/Services/Services.vbproj; do
-    dotnet build -nologo -v q -clp:ErrorsOnly "$ROOT/$project"
+    build_project $project
   done
-  dotnet build -nologo -v q -clp:ErrorsOnly "$ROOT/stubs/MaexTool/MaexTool.vbproj" -o "$MAEX/tools/Notification" -p:AssemblyName=MaexNotifications
-  dotnet build -nologo -v q -clp:ErrorsOnly "$ROOT/stubs/MaexTool/MaexTool.vbproj" -o "$MAEX/tools/MaexMessages" -p:AssemblyName=MaexMessages
+  build_project stubs/MaexTool/MaexTool.vbproj -o "$MAEX/tools/Notification" -p:AssemblyName=MaexNotifications
+  build_project stubs/MaexTool/MaexTool.vbproj -o "$MAEX/tools/MaexMessages" -p:AssemblyName=MaexMessages
   printf '[algemeen]\npostgresql=1\ndsn=maex\n' > "$MAEX/maex.ini"
 }
 
@@ -58,9 +59,9 @@ services() {
 
 case "${1:-}" in
   test)
-    rm -rf "$ROOT/tests/run"; export SERVICES_DATA=$ROOT/tests/run/data DATA=$ROOT/tests/run/data
+    rm -rf "$ROOT/tests/run"; export SERVICES_DATA=$ROOT/tests/run/data; DATA=$SERVICES_DATA
     install; build; database fresh; services
-    dotnet build -nologo -v q -clp:ErrorsOnly "$ROOT/tests/Tests.vbproj"
+    build_project tests/Tests.vbproj
     runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
     "${MONO_RUN[@]}" "$runner" "$ROOT/tests/bin/Debug/net48/Tests.dll" -parallel none -noshadow ;;
   start) install; build; database; services ;;

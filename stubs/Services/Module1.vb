@@ -11,7 +11,6 @@ Module Module1
     Private data, elementsUser, elementsPassword, apiKey, apiKeyUpdate As String
     Private baseUrl As String
     Private ReadOnly tokens As New HashSet(Of String)
-    Private ReadOnly fileLock As New Object
 
     Sub Main(args As String())
         baseUrl = "http://127.0.0.1:" & args(0)
@@ -44,9 +43,7 @@ Module Module1
                 Dim requestLine = reader.ReadLine()
                 While Not String.IsNullOrEmpty(reader.ReadLine())
                 End While
-                SyncLock fileLock
-                    File.AppendAllText(Path.Combine(data, "counter.txt"), requestLine & Environment.NewLine)
-                End SyncLock
+                File.AppendAllText(Path.Combine(data, "counter.txt"), requestLine & Environment.NewLine)
                 Dim answer = Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: 0" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
                 stream.Write(answer, 0, answer.Length)
             End Using
