@@ -49,10 +49,13 @@ database() {
 
 services() {
   pgrep -x Xvfb >/dev/null || (Xvfb :99 -screen 0 1024x768x16 >/dev/null 2>&1 &)
-  pkill -f stubs/Services/bin/ && sleep 0.5 || true
+  local pidfile=$ROOT/stubs/services.pid pid
+  pid=$(cat "$pidfile" 2>/dev/null) || true
+  if [ -n "$pid" ] && grep -qs Services.exe "/proc/$pid/cmdline"; then kill "$pid"; sleep 0.5; fi
   mkdir -p "$DATA/elements/dossiers" "$DATA/elements/files" "$DATA/welratix"
   nohup "${MONO_RUN[@]}" "$ROOT/stubs/Services/bin/Debug/net48/Services.exe" $PORT $COUNTER "$DATA" maex-koppeling \
     elements-wachtwoord welratix-sleutel welratix-update-sleutel > "$ROOT/stubs/services.log" 2>&1 &
+  echo $! > "$pidfile"
   for _ in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/$PORT) 2>/dev/null && return; sleep 0.2; done
   cat "$ROOT/stubs/services.log"; exit 1
 }

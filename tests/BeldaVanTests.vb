@@ -147,6 +147,16 @@ Public Class BeldaVanTests
     End Sub
 
     <Fact>
+    Public Sub PassesOnTheServicesRefusalOfTheLink()
+        NewPolicy(115)
+        Run("BeldaVan", "S;115")
+        Sql("update polis_mijen set acnbekey = 'onbekend' where mijkode = 'WELRATIX' and polis_id = 115")
+        Dim watch As New Watch
+        Run("BeldaVan", "U;115")
+        Assert.True(watch.Shows(Notifications, "E;RO;7;WELRATIX;Onbekende aanvraag of secret."), watch.Added(Notifications))
+    End Sub
+
+    <Fact>
     Public Sub SaysThereIsNoLinkWithoutASecret()
         NewPolicy(114)
         Dim watch As New Watch
@@ -159,6 +169,8 @@ Public Class BeldaVanTests
         Sql("insert into merken (merk, welratix_id) values ('Opel', 50)")
         Sql("insert into modellen (merk, model, type, mijkode) values ('Opel', 'Corsa', 'Edition', 'WELRATIX')")
         Sql("insert into modellen (merk, model, type, mijkode, external_id) values ('Opel', 'Astra', 'Oud', 'WELRATIX', 'LCDV-OUD')")
+        Sql("insert into labels (produktkode, voorwaarden, volgnr, updatedatum) values ('PSAHK', 'QT-WEG', 1000, '2024-01-01')," &
+            " ('PSAFL', 'QT-FL', 1000, '2024-01-01')")
         File.WriteAllText(Path.Combine(Data, "welratix", "models.json"), New JArray(
             JObject.FromObject(New With {.make = "Opel", .makeId = 5, .modelLocal = "Corsa", .typeLocal = "Edition", .lcdv = "LCDV-CORSA"}),
             JObject.FromObject(New With {.make = "Fiat", .makeId = 6, .modelLocal = "500", .typeLocal = "Dolce", .lcdv = "LCDV-500"})).ToString())
@@ -182,5 +194,7 @@ Public Class BeldaVanTests
         Assert.Equal(CInt(Sql("select merk_id from merken where merk = 'Fiat'")), CInt(Sql("select merk_id from labels where label_id = ?", labelId)))
         Assert.Equal("Omschrijving QT-NU", Sql("select description from welratix where label_id = ?", labelId))
         Assert.Equal(0, CInt(Sql("select count(*) from labels where voorwaarden = 'QT-OUD'")))
+        Assert.Equal(-1, CInt(Sql("select volgnr from labels where voorwaarden = 'QT-WEG'")))
+        Assert.Equal(1000, CInt(Sql("select volgnr from labels where voorwaarden = 'QT-FL'")))
     End Sub
 End Class

@@ -2001,7 +2001,7 @@ Public Class Maex
                 ' Every WELRATIX label of this product code is unmarked here (updatedatum NULL). The
                 ' loop marks again each label it updates or inserts, and the closing update
                 ' retires what is still unmarked. Both updates depend on this order.
-                sql = "update labels set updatedatum = null where left(produktkode,3) = 'WELRATIX' and left(produktkode,5) = ?"
+                sql = "update labels set updatedatum = null where left(produktkode,5) = ?"
                 dataCommand.CommandText = sql
                 dataCommand.Parameters.Clear()
                 dataCommand.Parameters.AddWithValue("?produktkode", productCode)

@@ -2,7 +2,7 @@
 ' - the Elements dossier service (token, klantdossiers, producten, stukken, downloads) for BranoDex;
 ' - the WELRATIX finance service (applications, upload links, models, quotation templates) for BeldaVan;
 ' - the usage counter that Maex.Mtrcs reaches through http_proxy, on a second port.
-' It serves what the data folder holds and writes what it receives there (see README).
+' It serves what the data folder holds, as compact JSON like a web service, and writes what it receives there (see README).
 ' Start: Services.exe <port> <counterPort> <dataFolder> <elementsUser> <elementsPassword> <apiKey> <apiKeyUpdate>
 Imports System.Text
 Imports System.Text.RegularExpressions
@@ -172,7 +172,7 @@ Module Module1
         Else
             Dim source = Path.Combine(folder, If(m.Groups(2).Success, "quotation-templates-" & m.Groups(2).Value, "models") & ".json")
             If File.Exists(source) Then
-                ReplyBytes(context, 200, File.ReadAllBytes(source), "application/json")
+                Reply(context, 200, JsonConvert.DeserializeObject(Of JToken)(File.ReadAllText(source), New JsonSerializerSettings With {.DateParseHandling = DateParseHandling.None}))
             Else
                 Reply(context, 404, New JObject(New JProperty("message", "Niet gevonden.")))
             End If
@@ -192,7 +192,7 @@ Module Module1
     End Function
 
     Private Sub Reply(context As HttpListenerContext, status As Integer, body As JToken)
-        ReplyBytes(context, status, Encoding.UTF8.GetBytes(body.ToString()), "application/json")
+        ReplyBytes(context, status, Encoding.UTF8.GetBytes(body.ToString(Formatting.None)), "application/json")
     End Sub
 
     Private Sub ReplyBytes(context As HttpListenerContext, status As Integer, body As Byte(), contentType As String)
