@@ -66,6 +66,41 @@ Public Class BranoDexTests
     End Sub
 
     <Fact>
+    Public Sub ReportsATokenAnswerThatIsNoJson()
+        NewPolicy(207)
+        Dim config = Path.Combine(ProgramFolder("BranoDex"), "BranoDex.exe.config")
+        Dim original = File.ReadAllText(config)
+        Using listener As New Net.HttpListener
+            listener.Prefixes.Add("http://127.0.0.1:18082/")
+            listener.Start()
+            Dim errorPage = Threading.Tasks.Task.Run(
+                Sub()
+                    Dim context = listener.GetContext()
+                    Dim page = Text.Encoding.ASCII.GetBytes("<html><body>503 Service Unavailable</body></html>")
+                    context.Response.StatusCode = 503
+                    context.Response.OutputStream.Write(page, 0, page.Length)
+                    context.Response.Close()
+                End Sub)
+            File.WriteAllText(config, original.Replace("http://127.0.0.1:18080", "http://127.0.0.1:18082"))
+            Try
+                AssertFails("207", "Unexpected character encountered while parsing value: <")
+            Finally
+                File.WriteAllText(config, original)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LeavesAPolicyWithoutDossierFolderAlone()
+        NewPolicy(208)
+        Sql("update hoofddossiers set pdffolder = null where hoofddossier_id = 208")
+        Dossier("K208", "Klant208", {New With {.id = "78", .offertenummer = "K208"}}, {"1", "78", "Overeenkomst.pdf"})
+        Dim watch As New Watch
+        Run("BranoDex", "208")
+        Assert.Equal("", watch.Added(LogOf("BranoDex")))
+    End Sub
+
+    <Fact>
     Public Sub LogsAPolicyIdThatIsNoNumber()
         Dim watch As New Watch
         Run("BranoDex", "abc")

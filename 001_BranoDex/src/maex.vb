@@ -36,6 +36,9 @@ Public Class maex
         Else
             OpenOk = True
         End If
+        If OpenOk = False Then
+            MsgBox("OpenMaexDb(): 80-Connectie met de database mislukt. DSN = " & DsnName & ErrorLog)
+        End If
         Return OpenOk
     End Function
     Public Sub CloseMaexDb()
@@ -96,7 +99,7 @@ Public Class maex
                 dataReader.Close()
                 commandSelect4.Dispose()
             Catch ex As Exception
-
+                Throw
             End Try
         End If
         Return sleutels
@@ -112,8 +115,12 @@ Public Class maex
             dataReader = Command.ExecuteReader()
             If (dataReader.HasRows) Then
                 dataReader.Read()
-                folder = dataReader.GetValue(0)
+                If Not IsDBNull(dataReader.GetValue(0)) Then
+                    folder = dataReader.GetValue(0)
+                End If
             End If
+            dataReader.Close()
+            Command.Dispose()
         End If
         Return folder
     End Function
@@ -187,6 +194,7 @@ Public Class maex
         Dim dataReader As OdbcDataReader = sqlCommand.ExecuteReader()
         dataReader.Read()
         identity = dataReader.GetValue(0)
+        dataReader.Close()
         Return identity
     End Function
 
@@ -225,7 +233,7 @@ Public Class maex
             dtrdr.Close()
             linkcommand.Dispose()
         Catch ex As Exception
-
+            Throw
         End Try
 
         Return codeFF
@@ -275,9 +283,9 @@ Public Class maex
                 dataReader.Read()
                 If Not IsDBNull(dataReader.GetValue(0)) Then
                     value = dataReader.GetValue(0)
-                    dataReader.Close()
                 End If
             End If
+            dataReader.Close()
         End If
         Return value
     End Function

@@ -13,30 +13,31 @@ Public Class GetRrdiFromExcel
         If Not IO.File.Exists(fileLocation) Then
             Throw New Exception("Excel Bestand, met RRDI-nummers, niet gevonden.")
         End If
-        Dim xlPackage As New ExcelPackage(New FileInfo(fileLocation))
+        Using xlPackage As New ExcelPackage(New FileInfo(fileLocation))
 
-        Dim worksheet1 = xlPackage.Workbook.Worksheets(1)
-        currentRange = worksheet1.Cells("a:a").Where(Function(cell) convertToLong(cell.GetValue(Of String), 0) = subagentId).Select(Function(cell) cell.First)
+            Dim worksheet1 = xlPackage.Workbook.Worksheets(1)
+            currentRange = worksheet1.Cells("a:a").Where(Function(cell) convertToLong(cell.GetValue(Of String), 0) = subagentId).Select(Function(cell) cell.First)
 
-        If Not currentRange Is Nothing AndAlso currentRange.Count = 1 Then
-            If occasion Then
-                codes.RrdiNumber = currentRange(0).Offset(0, 6).GetValue(Of String)
-            Else
-                Dim currentRangeMerk = worksheet1.Cells("1:1").Where(Function(cell) cell.GetValue(Of String) = merk).Select(Function(cell) cell.First)
-                If Not currentRangeMerk Is Nothing AndAlso currentRangeMerk.Count = 1 Then
-                    Dim colNr As Integer = GetColumNr(currentRangeMerk(0).Address)
-                    codes.RrdiNumber = currentRange(0).Offset(0, colNr - 1).GetValue(Of String)
+            If Not currentRange Is Nothing AndAlso currentRange.Count = 1 Then
+                If occasion Then
+                    codes.RrdiNumber = currentRange(0).Offset(0, 6).GetValue(Of String)
+                Else
+                    Dim currentRangeMerk = worksheet1.Cells("1:1").Where(Function(cell) cell.GetValue(Of String) = merk).Select(Function(cell) cell.First)
+                    If Not currentRangeMerk Is Nothing AndAlso currentRangeMerk.Count = 1 Then
+                        Dim colNr As Integer = GetColumNr(currentRangeMerk(0).Address)
+                        codes.RrdiNumber = currentRange(0).Offset(0, colNr - 1).GetValue(Of String)
+                    End If
                 End If
             End If
-        End If
 
-        If Not codes.RrdiNumber Is Nothing Then
-            Dim worksheet2 = xlPackage.Workbook.Worksheets(2)
-            currentRange2 = worksheet2.Cells("a:a").Where(Function(cell) cell.GetValue(Of String) = codes.RrdiNumber).Select(Function(cell) cell.First)
-            If Not currentRange2 Is Nothing AndAlso currentRange2.Count = 1 Then
-                codes.EmployeeNumber = currentRange2(0).Offset(0, 1).GetValue(Of String)
+            If Not codes.RrdiNumber Is Nothing Then
+                Dim worksheet2 = xlPackage.Workbook.Worksheets(2)
+                currentRange2 = worksheet2.Cells("a:a").Where(Function(cell) cell.GetValue(Of String) = codes.RrdiNumber).Select(Function(cell) cell.First)
+                If Not currentRange2 Is Nothing AndAlso currentRange2.Count = 1 Then
+                    codes.EmployeeNumber = currentRange2(0).Offset(0, 1).GetValue(Of String)
+                End If
             End If
-        End If
+        End Using
 
         Return codes
     End Function

@@ -1113,6 +1113,7 @@ Public Class Maex
                     response.Close()
                 End If
             End If
+            reader.Close()
         End If
     End Sub
 
@@ -1202,9 +1203,9 @@ Public Class Maex
             If reader.HasRows Then
                 If IsDBNull(reader.GetValue(0)) = False Then
                     setting_wrd = reader.GetValue(0)
-                    reader.Close()
                 End If
             End If
+            reader.Close()
         End If
         Return setting_wrd
     End Function
@@ -1274,6 +1275,7 @@ Public Class Maex
                     If IsDBNull(reader.GetValue(i)) = False AndAlso reader.GetValue(i).length > 0 Then pdfFolder(i) = reader.GetValue(i)
                 Next
             End If
+            reader.Close()
         End If
         Return pdfFolder
     End Function
@@ -1666,6 +1668,7 @@ Public Class Maex
                 End If
                 If IsDBNull(res.GetValue(5)) = False Then data.restSaldo = res.GetValue(5)
             End If
+            res.Close()
         Else
             ' Unlike the form builders, this throws when the database cannot be opened.
             Throw New Exception("Database kan niet geopend worden.")
@@ -1685,6 +1688,7 @@ Public Class Maex
         If res.HasRows Then
             If IsDBNull(res.GetValue(0)) = False Then GetSingleValue2 = res.GetValue(0)
         End If
+        res.Close()
     End Function
 
     Private Function GetIdentity(ByVal seq As Object) As Long
@@ -1692,7 +1696,7 @@ Public Class Maex
         Dim dataCommand As New OdbcCommand("", connection)
 
         If postgresql Then
-            sql = "select last_value from " & seq
+            sql = "select currval('" & seq & "')"
         Else
             sql = "SELECT @@identity from dummy"
         End If
@@ -1767,6 +1771,7 @@ Public Class Maex
                     secret = datareader.GetValue(0)
                 End If
             End If
+            datareader.Close()
         End If
         Return secret
     End Function
@@ -1789,6 +1794,7 @@ Public Class Maex
                 If IsDBNull(datareader.GetValue(0)) = False Then fdnVerkeerData.tpId = datareader.GetValue(0)
                 If IsDBNull(datareader.GetValue(1)) = False Then fdnVerkeerData.fdnVerkeerId = datareader.GetValue(1)
             End If
+            datareader.Close()
         End If
         Return fdnVerkeerData
     End Function
@@ -1965,6 +1971,7 @@ Public Class Maex
                         End If
                     End While
                 End If
+                reader.Close()
 
             End If
 

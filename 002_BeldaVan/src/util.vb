@@ -21,8 +21,7 @@ Public Class util
 
     Public Shared Function WriteIni(ByVal sFile As String, ByVal sSection As String, ByVal sKey As String, ByVal sDefault As String) As Boolean
         Try
-            WinApi.WritePrivateProfileString(sSection, sKey, sDefault, sFile)
-            Return True
+            Return WinApi.WritePrivateProfileString(sSection, sKey, sDefault, sFile)
         Catch ex As Exception
             Return False
         End Try

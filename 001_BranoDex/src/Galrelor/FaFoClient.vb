@@ -5,11 +5,12 @@ Class FaFoClient
     Dim logFile As String = String.Format(AppDomain.CurrentDomain.BaseDirectory & "\log\Log_{0}.txt", DateTime.Today.ToString("yyyy-MM-dd"))
     Dim ACL As New FFAccessControl
     Sub Main(polisId As Long)
-        Dim AccessToken As AccessTokenResponse = GetAccessToken()
+        Dim AccessToken As AccessTokenResponse
         Dim dossierId As Long
         Dim zoeksleutels As New FF.Zoeksleutels
         Dim maex As New maex
         Try
+            AccessToken = GetAccessToken()
             zoeksleutels = maex.GetZoekSleutels(polisId)
             If zoeksleutels.contractNummer.Length > 0 Then
                 Dim KlantDossiers As KlantDossiersResponse = GetKlantDossiers(AccessToken.access_token, zoeksleutels)
