@@ -1,5 +1,5 @@
 Public Class Crypt
-    Public Shared Function a(inputString As String) As String
+    Public Shared Function EnCrypt(inputString As String) As String
 
         Dim ReturnVal As String = ""
         Dim LenVal, CharCounter As Integer

@@ -47,7 +47,7 @@ Module Module1
         Return message
     End Function
     Public Sub Notification(type As String, melding As String)
-        Dim maexfolder As String = String.Format(AppDomain.CurrentDomain.BaseDirectory.Substring(0, 2)) + "\maex"
+        Dim maexfolder As String = AppDomain.CurrentDomain.BaseDirectory.Substring(0, 2) + "\maex"
         Dim NotificationStartInfo As New ProcessStartInfo
 
         NotificationStartInfo.FileName = maexfolder & "\tools\Notification\MaexNotifications.exe"

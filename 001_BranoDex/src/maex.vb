@@ -4,7 +4,6 @@ Imports System.IO
 Imports BranoDex.FF
 Public Class maex
     Public connection As New OdbcConnection
-    Dim fakeException As New System.Exception
     Dim statusIdIpvOms As Integer = util.ReadINI(AppDomain.CurrentDomain.BaseDirectory.Substring(0, 2) + "\Maex\Maex.ini", "ExternPakket", "statusIdIpvOms", "1")
     Dim produktIdIpvConcept As Integer = util.ReadINI(AppDomain.CurrentDomain.BaseDirectory.Substring(0, 2) + "\Maex\Maex.ini", "ExternPakket", "produktIdIpvConcept", "1")
     Dim postgresql As Boolean = util.ReadINI(AppDomain.CurrentDomain.BaseDirectory.Substring(0, 2) + "\maex\maex.ini", "algemeen", "postgresql", "0") = "1"
@@ -61,8 +60,8 @@ Public Class maex
                     & " inner join hoofddossiers on hoofddossiers.hoofddossier_id = ref_kla_pol.hoofddossier_id" _
                     & " where polissen.polis_id =  " & polisId.ToString _
                     & " order by ref_kla_pol.kontraktantnr"
-                Dim commandSelect4 As New OdbcCommand(SqlSelect, connection)
-                dataReader = commandSelect4.ExecuteReader()
+                Dim commandSelect As New OdbcCommand(SqlSelect, connection)
+                dataReader = commandSelect.ExecuteReader()
                 If (dataReader.HasRows) Then
                     If dataReader.Read() Then
                         If Not IsDBNull(dataReader.GetValue(0)) Then
@@ -97,7 +96,7 @@ Public Class maex
                     End If
                 End If
                 dataReader.Close()
-                commandSelect4.Dispose()
+                commandSelect.Dispose()
             Catch ex As Exception
                 Throw
             End Try

@@ -3,7 +3,7 @@ Imports System.Text
 Public Class util
     Public Shared Function ReadINI(ByVal sFile As String, ByVal sSection As String, ByVal sKey As String, ByVal sDefault As String) As String
         Dim sTemp = New StringBuilder(500)
-        Dim iLength = WinApi.GetPrivateProfileString(sSection, sKey, "", sTemp, sTemp.Capacity, sFile)
+        WinApi.GetPrivateProfileString(sSection, sKey, "", sTemp, sTemp.Capacity, sFile)
         ReadINI = sTemp.ToString()
         If Len(ReadINI) = 0 Then
             ReadINI = sDefault

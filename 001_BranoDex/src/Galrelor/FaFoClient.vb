@@ -56,13 +56,13 @@ Class FaFoClient
                                     End If
 
                                     If directory.Length > 0 Then
-                                        For Each downloadea As FFStukken.Download In downloads
-                                            Dim stuk As Byte() = DownloadStuk(AccessToken.access_token, downloadea._links.download.href)
+                                        For Each download As FFStukken.Download In downloads
+                                            Dim stuk As Byte() = DownloadStuk(AccessToken.access_token, download._links.download.href)
 
                                             If Not stuk Is Nothing Then
-                                                Dim doelBestand As String = directory & "\" & downloadea.Naam
+                                                Dim doelBestand As String = directory & "\" & download.Naam
                                                 If Not IsInsideFolder(directory, doelBestand) Then
-                                                    Throw New Exception("Fout: ongeldige bestandsnaam " & downloadea.Naam)
+                                                    Throw New Exception("Fout: ongeldige bestandsnaam " & download.Naam)
                                                 End If
                                                 IO.File.WriteAllBytes(doelBestand, stuk)
                                             End If
@@ -200,7 +200,7 @@ Class FaFoClient
     End Function
 
     Function GetAccessToken() As AccessTokenResponse
-        DoStuff()
+        SetCertificateValidation()
         System.Net.ServicePointManager.Expect100Continue = True
         Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
         Dim client As New RestSharp.RestClient(ACL.endpoint)
@@ -231,7 +231,7 @@ Class FaFoClient
     End Sub
 
 
-    Sub DoStuff()
+    Sub SetCertificateValidation()
         System.Net.ServicePointManager.ServerCertificateValidationCallback = New Net.Security.RemoteCertificateValidationCallback(AddressOf customCertValidation)
     End Sub
 
@@ -239,7 +239,7 @@ Class FaFoClient
         Return errors = Net.Security.SslPolicyErrors.None
     End Function
     Public Sub Notification(type As String, melding As String)
-        Dim maexFolder = String.Format(AppDomain.CurrentDomain.BaseDirectory.Substring(0, 2)) & "\maex"
+        Dim maexFolder = AppDomain.CurrentDomain.BaseDirectory.Substring(0, 2) & "\maex"
         Dim start As New ProcessStartInfo
         start.FileName = maexFolder & "\tools\Notification\MaexNotifications.exe"
         start.WorkingDirectory = maexFolder & "\tools\Notification"
