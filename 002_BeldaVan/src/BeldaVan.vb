@@ -147,8 +147,8 @@ Module Module1
                 Dim welratixAutoTarief As String = maexDb.GetSetting("WELRATIX", "autoTarievenUpdate", "0")
 
                 Try
-                    Dim response1 As ResponseModellen = welratix.GetModels()
-                    maexDb.UpdateModellen(response1)
+                    Dim responseModellen As ResponseModellen = welratix.GetModels()
+                    maexDb.UpdateModellen(responseModellen)
                 Catch ex As Exception
                     File.AppendAllText(logFile, DateTime.Now.ToString() + " - Algemene fout bij UpdateModellen: " & ex.Message & vbNewLine)
                     File.AppendAllText(logFile, DateTime.Now.ToString() + " -              :" & GetExceptionInfo(ex) & vbNewLine)
@@ -156,10 +156,10 @@ Module Module1
 
                 Try
                     If welratixAutoTarief = "1" Then
-                        Dim response2 As ResponseProducten = welratix.GetProducten("vac")
-                        maexDb.UpdateProducten(response2, "PSAHK")
-                        response2 = welratix.GetProducten("fl")
-                        maexDb.UpdateProducten(response2, "PSAFL")
+                        Dim responseProducten As ResponseProducten = welratix.GetProducten("vac")
+                        maexDb.UpdateProducten(responseProducten, "PSAHK")
+                        responseProducten = welratix.GetProducten("fl")
+                        maexDb.UpdateProducten(responseProducten, "PSAFL")
                     End If
                 Catch ex As Exception
                     File.AppendAllText(logFile, DateTime.Now.ToString() + " - Algemene fout bij UpdateProducten: " & ex.Message & vbNewLine)
@@ -185,7 +185,7 @@ Module Module1
     End Function
 
     Public Sub MaexMessages(title As String, message As String)
-        Dim pad As String = String.Format(System.AppDomain.CurrentDomain.BaseDirectory.Substring(0, 2))
+        Dim pad As String = System.AppDomain.CurrentDomain.BaseDirectory.Substring(0, 2)
         pad = pad & "\maex"
         Dim myProcess As New ProcessStartInfo()
         myProcess.FileName = pad & "\tools\MaexMessages\MaexMessages.exe"
@@ -195,7 +195,7 @@ Module Module1
     End Sub
 
     Public Sub Notification(type As String, melding As String)
-        Dim pad As String = String.Format(System.AppDomain.CurrentDomain.BaseDirectory.Substring(0, 2))
+        Dim pad As String = System.AppDomain.CurrentDomain.BaseDirectory.Substring(0, 2)
         pad = pad & "\maex"
         Dim myProcess As New ProcessStartInfo()
         myProcess.FileName = pad & "\tools\Notification\MaexNotifications.exe"
@@ -205,7 +205,7 @@ Module Module1
     End Sub
 
     Private Function writeRequest(Of T)(ByRef request As T, ByVal extension As String, ByVal cryptMessage As String) As Boolean
-        Dim path As String = String.Format(System.AppDomain.CurrentDomain.BaseDirectory & "\outbox\json_" & Now.ToString("yyyy-MM-dd HHmmss") & "_" & extension & ".json")
+        Dim path As String = System.AppDomain.CurrentDomain.BaseDirectory & "\outbox\json_" & Now.ToString("yyyy-MM-dd HHmmss") & "_" & extension & ".json"
         Dim settings As JsonSerializerSettings = New JsonSerializerSettings() With {.NullValueHandling = NullValueHandling.Ignore}
         If cryptMessage = "1" Then
             IO.File.WriteAllText(path, Crypt.Crypt2026(JToken.Parse(JsonConvert.SerializeObject(request, settings)).ToString(Formatting.Indented)))

@@ -357,7 +357,6 @@ Public Class Maex
     ''' </summary>
     Private Function CreateFinancialform(ByVal polisId As Long, ByVal contractantNr As Integer) As CR.Financialform
         Dim financialform As New CR.Financialform
-        Dim dataCommand As New OdbcCommand
         Dim key As String = "financialform" & contractantNr.ToString
 
         If OpenMaexDb() Then
@@ -585,7 +584,6 @@ Public Class Maex
     Private Function CreatePartnerFinancialform(ByVal polisId As Long, ByVal contractantNr As Integer) As CR.Partnerfinancialform
         Dim partnerfinancialform As New CR.Partnerfinancialform
         Dim key As String = "financialform" & contractantNr.ToString
-        Dim dataCommand As New OdbcCommand
 
         If OpenMaexDb() Then
             Dim sql As String =
@@ -941,7 +939,6 @@ Public Class Maex
     ''' the table or row does not exist.
     ''' </summary>
     Private Function GetMaexValue(Of T)(ByVal table As String, ByVal column As String, ByVal row As Integer) As T
-        Dim aantalRijen As Integer = ds.Tables(table).Rows.Count
         Dim value As T
         If IsDBNull(ds.Tables(table).Rows(row)(column)) Then
             value = Nothing
@@ -958,7 +955,6 @@ Public Class Maex
     ''' NULL and blank values give _default; any other value is converted to String.
     ''' </summary>
     Private Function GetMaexString(ByVal table As String, ByVal column As String, ByVal row As Integer, Optional ByVal _default As String = Nothing) As String
-        Dim aantalRijen As Integer = ds.Tables(table).Rows.Count
         Dim value As String
         If IsDBNull(ds.Tables(table).Rows(row)(column)) Then
             value = _default
@@ -975,7 +971,6 @@ Public Class Maex
     ''' Dates come back as "yyyy-MM-dd" and NULL gives _default. The cell must convert with CDate.
     ''' </summary>
     Private Function GetMaexDate(ByVal table As String, ByVal column As String, ByVal row As Integer, Optional ByVal _default As String = Nothing) As String
-        Dim aantalRijen As Integer = ds.Tables(table).Rows.Count
         Dim value As String
         If IsDBNull(ds.Tables(table).Rows(row)(column)) Then
             value = _default
@@ -1231,7 +1226,6 @@ Public Class Maex
         Dim dataCommand As OdbcCommand
         Dim sql As String
         Dim res As OdbcDataReader
-        Dim insert As Long
         Dim hoofddossierId As Long
 
         If OpenMaexDb() Then
@@ -1290,7 +1284,6 @@ Public Class Maex
         ' 2 = uitkering
         ' 3 = pensioen
         ' 4 = zelfstandige
-        Dim beroepId As ULong
         Dim itemType As Integer = GetMaexValue(Of Integer)(table, "aard", row)
         Dim formItemType As Integer = GetMaexValue(Of Integer)(table, "type", row)
         Dim recBeroepId As ULong = GetMaexValue(Of Long)(table, "beroep_Id", row)
@@ -1596,10 +1589,10 @@ Public Class Maex
                 ' the row is inserted.
                 fdnvolgnr = 1
                 aanvraagNr = ""
-                gebruikerId = GetSingleValue2(Of Long)("Select gewijzigd_id from polissen where polis_id = " & polisId.ToString)
+                gebruikerId = GetSingleValue(Of Long)("Select gewijzigd_id from polissen where polis_id = " & polisId.ToString)
                 res.Close()
                 Dim logTekst As String = Format(Now, "dd-MM-yyyy HH:mm") & " - Aanvraag verstuurd naar WELRATIX."
-                Dim log As Long = InsertDossierLog(polisId, logTekst)
+                InsertDossierLog(polisId, logTekst)
                 sql = "insert into fdnverkeer (polis_id, maatschappij_id, datum, status, gebruiker_id, produkt_id, leenbedrag, looptijd, dkperc, restsaldo, fdnvolgnr, label_id ) values (?,?,?,?,?,?,?,?,?,?,?,?) "
                 dataCommand.CommandText = sql
                 dataCommand.Parameters.Clear()
@@ -1630,7 +1623,7 @@ Public Class Maex
             fdnVerkeerData.fdnVolgNr = fdnvolgnr
             fdnVerkeerData.aanvraagNr = aanvraagNr
             fdnVerkeerData.gebruikerId = gebruikerId
-            fdnVerkeerData.tpId = GetSingleValue2(Of String)("select max(tp_id) from instellingen")
+            fdnVerkeerData.tpId = GetSingleValue(Of String)("select max(tp_id) from instellingen")
         End If
         Return fdnVerkeerData
     End Function
@@ -1676,9 +1669,9 @@ Public Class Maex
         Return data
     End Function
 
-    Public Function GetSingleValue2(Of T)(sql As String) As T
+    Public Function GetSingleValue(Of T)(sql As String) As T
         Dim res As OdbcDataReader
-        GetSingleValue2 = Nothing
+        GetSingleValue = Nothing
 
         Dim cmd As New OdbcCommand(sql, connection)
         res = cmd.ExecuteReader
@@ -1686,7 +1679,7 @@ Public Class Maex
         ' Read call. Returns Nothing, or 0 for value types, when there is no row or the value is
         ' NULL. The connection is not opened here.
         If res.HasRows Then
-            If IsDBNull(res.GetValue(0)) = False Then GetSingleValue2 = res.GetValue(0)
+            If IsDBNull(res.GetValue(0)) = False Then GetSingleValue = res.GetValue(0)
         End If
         res.Close()
     End Function
@@ -1992,12 +1985,8 @@ Public Class Maex
         Dim sql As String
         Dim reader As OdbcDataReader
         Dim label_id As Long
-        Dim tarief_kode As String
         Dim jaarrente As Decimal
-        Dim monPremie As Decimal
-        Dim voorwaarden As Long
         Dim volgNr As Integer = 1000
-        Dim exists As Boolean
         ' With an empty product list nothing is reset or retired, so the existing labels stay as
         ' they were.
         If responseProducten.Producten.Count > 0 Then

@@ -48,17 +48,17 @@ Friend Class WelratixClient
         request.Method = Method.POST
         Dim result As CreditResponse = New CreditResponse
 
-        Dim deserializer As JsonSerializerSettings
-        deserializer = New JsonSerializerSettings
-        ' Used for serializing. Fields left as Nothing are dropped from the body, while Integer,
-        ' Single and Boolean fields are always sent, as 0 or False when unset.
-        deserializer.NullValueHandling = NullValueHandling.Ignore
+        Dim serializerSettings As JsonSerializerSettings
+        serializerSettings = New JsonSerializerSettings
+        ' Fields left as Nothing are dropped from the body, while Integer, Single and Boolean
+        ' fields are always sent, as 0 or False when unset.
+        serializerSettings.NullValueHandling = NullValueHandling.Ignore
         request.AddHeader("Content-Type", "application/json")
         request.AddHeader("accept", "application/json")
         request.AddHeader("Api-Key", ACL.apiKey)
-        request.AddParameter("application/json", Newtonsoft.Json.JsonConvert.SerializeObject(creditRequest, deserializer), ParameterType.RequestBody)
+        request.AddParameter("application/json", Newtonsoft.Json.JsonConvert.SerializeObject(creditRequest, serializerSettings), ParameterType.RequestBody)
 
-        If My.Settings.Debug Then IO.File.AppendAllText(jsonFile, Newtonsoft.Json.JsonConvert.SerializeObject(creditRequest, deserializer))
+        If My.Settings.Debug Then IO.File.AppendAllText(jsonFile, Newtonsoft.Json.JsonConvert.SerializeObject(creditRequest, serializerSettings))
 
         ' This setting is process-wide and replaces the allowed protocols for every connection in
         ' the process, not just this client; it has to be set before Execute.
@@ -127,9 +127,6 @@ Friend Class WelratixClient
         Dim request As RestRequest = New RestRequest("/api/maex/applications/" & externalReference & "/url")
         request.Method = Method.GET
         Dim result As UploadResponse = New UploadResponse
-        Dim deserializer As JsonSerializerSettings
-        deserializer = New JsonSerializerSettings
-        deserializer.NullValueHandling = NullValueHandling.Ignore
 
         request.AddHeader("Content-Type", "application/json")
         request.AddHeader("accept", "application/json")
@@ -187,9 +184,6 @@ Friend Class WelratixClient
         Dim request As RestRequest = New RestRequest("/api/maex/models")
         request.Method = Method.GET
         Dim result As ResponseModellen = New ResponseModellen
-        Dim deserializer As JsonSerializerSettings
-        deserializer = New JsonSerializerSettings
-        deserializer.NullValueHandling = NullValueHandling.Ignore
 
         request.AddHeader("Content-Type", "application/json")
         request.AddHeader("accept", "application/json")
@@ -226,9 +220,6 @@ Friend Class WelratixClient
         Dim request As RestRequest = New RestRequest("/api/maex/" & productSoort & "/quotation-templates")
         request.Method = Method.GET
         Dim result As ResponseProducten = New ResponseProducten
-        Dim deserializer As JsonSerializerSettings
-        deserializer = New JsonSerializerSettings
-        deserializer.NullValueHandling = NullValueHandling.Ignore
 
         request.AddHeader("Content-Type", "application/json")
         request.AddHeader("accept", "application/json")

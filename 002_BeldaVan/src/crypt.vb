@@ -72,7 +72,7 @@ Public Class Crypt
         Return outputString
     End Function
 
-    Public Shared Function c(ByVal inputString As String) As String
+    Public Shared Function EnCrypt(ByVal inputString As String) As String
         Dim o, ch As String
         Dim lentekst, i, p, q, cp, cca As Integer
         o = ""

@@ -8,10 +8,9 @@ Public Class util
     ''' </summary>
     Public Shared Function ReadINI(ByVal sFile As String, ByVal sSection As String, ByVal sKey As String, ByVal sDefault As String) As String
         Dim sTemp As New StringBuilder(500)
-        Dim iI As Integer
         Dim sString As String
 
-        iI = WinApi.GetPrivateProfileString(sSection, sKey, "", sTemp, sTemp.Capacity, sFile)
+        WinApi.GetPrivateProfileString(sSection, sKey, "", sTemp, sTemp.Capacity, sFile)
         sString = sTemp.ToString
         If Len(sString) = 0 Then
             sString = sDefault
